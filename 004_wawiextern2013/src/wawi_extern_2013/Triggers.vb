@@ -1,0 +1,57 @@
+Imports System.Data.SqlClient
+Imports Microsoft.SqlServer.Server
+Imports System.Transactions
+Imports System.IO
+
+Namespace wawi_extern_2013
+Public Class Triggers
+    <Microsoft.SqlServer.Server.SqlTrigger(Name:="uploads_ins", Target:="uploads", [Event]:="FOR INSERT")> _
+    Public Shared Sub uploads_ins()
+        Dim command As SqlCommand
+        Dim datei As String
+        Dim conn As SqlConnection
+        Dim sqlPoint As SqlDataReader
+        Dim sql As String
+        Dim sourceDir As String = "e:\inetpub\wwwroot\uploads\",
+            source As String,
+            projektordner As String = "d:\projekte\dateien\",
+            projektnummer As String,
+            subdir As String,
+            heute As String = DateTime.Today.ToString("yyyy-MM-dd")
+
+
+        conn = New SqlConnection("context connection=true")          ' Host scope
+        sql = "SELECT * FROM inserted;"
+
+        conn.Open()                                                  ' Open the connection.
+        command = New SqlCommand(sql, conn)                          ' Create a SqlCommand object
+        sqlPoint = command.ExecuteReader()
+
+
+        While sqlPoint.Read()                 ' Loop through the rows.
+            datei = sqlPoint("Datei")
+            projektnummer = sqlPoint("Kunde")
+            source = sourceDir & datei
+            If File.Exists(source) Then
+                subdir = projektordner & projektnummer & "\" & heute
+                If Not Directory.Exists(subdir) Then
+                    Directory.CreateDirectory(subdir)
+                End If
+                subdir = subdir & "\" & datei
+                File.Copy(source, subdir, True)
+                File.Delete(source)
+            Else
+                Try
+                    Transaction.Current.Rollback()
+                Catch ex As SqlClient.SqlException
+                End Try
+            End If
+
+        End While
+
+
+        sqlPoint.Close()
+        command.Dispose()
+    End Sub
+End Class
+End Namespace
