@@ -97,12 +97,12 @@ Public Class Datenzugriff
         Dim constr As String
 
         con = New SqlConnection()
-        constr = "server=dbserver.example;" & "database=wawi;Integrated Security=SSPI"
+        constr = My.Settings.wawi
         con.ConnectionString = constr
         con.Open()
 
         'Aufruf der SP mittels SELECT
-        sqlstr = "EXEC dbo.sp_lagerbuchung_select @artikel, @lager, @stk"
+        sqlstr = "EXEC dbo.sp_lagerbuchung_clr_select @artikel, @lager, @stk"
         cmd = New SqlCommand(sqlstr, con)
         cmd.Parameters.AddWithValue("@artikel", artikel)
         cmd.Parameters.AddWithValue("@lager", lager)
@@ -127,12 +127,12 @@ Public Class Datenzugriff
         Dim constr As String
 
         con = New SqlConnection()
-        constr = "server=dbserver.example;" & "database=wawi;Integrated Security=SSPI"
+        constr = My.Settings.wawi
         con.ConnectionString = constr
         con.Open()
 
         'Aufruf als SP mit OUTPUT
-        sqlstr = "EXEC dbo.sp_lagerbuchung_aufruf @artikel, @lager, @stk, @ok OUTPUT"
+        sqlstr = "EXEC dbo.sp_lagerbuchung_clr_output @artikel, @lager, @stk, @ok OUTPUT"
         cmd = New SqlCommand(sqlstr, con)
         cmd.Parameters.AddWithValue("@artikel", artikel)
         cmd.Parameters.AddWithValue("@lager", lager)

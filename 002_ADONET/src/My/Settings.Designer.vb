@@ -43,6 +43,15 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("server=dbserver.example;database=wawi;Integrated Security=SSPI")> _
+        Public ReadOnly Property wawi() As String
+            Get
+                Return CType(Me("wawi"), String)
+            End Get
+        End Property
     End Class
 End Namespace
 

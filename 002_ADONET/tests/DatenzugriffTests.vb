@@ -1,0 +1,51 @@
+Imports System.Configuration
+
+''' <summary>Jobs 11-12: the bookings as the form calls them, through the SQL Server stand-in over TDS.</summary>
+Public Class DatenzugriffTests
+
+    Private Const Verbindung = "server=127.0.0.1;database=wawi;User ID=sa;Password=wawi"
+
+    Shared Sub New()
+        ' What the README's start writes into ADONET.exe.config: My.Settings.wawi points at the stand-in.
+        Dim settings = GetType(Datenzugriff).Assembly.GetType("ADONET.My.MySettings").GetProperty("Default").GetValue(Nothing)
+        CType(settings, ApplicationSettingsBase)("wawi") = Verbindung
+    End Sub
+
+    Private Shared Function Sql(text As String) As Object
+        Using con As New SqlConnection(Verbindung)
+            con.Open()
+            Return New SqlCommand(text, con).ExecuteScalar()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub Buchung_mit_SELECT()
+        Dim ok As Short
+        Sql("DELETE FROM dbo.lagerstand WHERE artnr = 9200")
+        Datenzugriff.LagerbuchungSelect(9200, 2, 12, ok)
+        Assert.Equal(1S, ok)
+        Datenzugriff.LagerbuchungSelect(9200, 2, 12, ok)
+        Assert.Equal(1S, ok)
+        Assert.Equal(24, Sql("SELECT menge FROM dbo.lagerstand WHERE artnr = 9200"))
+    End Sub
+
+    <Fact>
+    Public Sub Buchung_mit_OUTPUT()
+        Dim ok As Short
+        Sql("DELETE FROM dbo.lagerstand WHERE artnr = 9210")
+        Datenzugriff.LagerbuchungAufruf(9210, 2, 12, ok)
+        Assert.Equal(1S, ok)
+        Datenzugriff.LagerbuchungAufruf(9210, 2, 12, ok)
+        Assert.Equal(1S, ok)
+        Assert.Equal(24, Sql("SELECT menge FROM dbo.lagerstand WHERE artnr = 9210"))
+    End Sub
+
+    <Fact>
+    Public Sub Fehler_der_Prozedur_kommt_als_SqlException()
+        Dim ok As Short
+        ' Lager-Nr. 300 does not fit the procedure's tinyint parameter.
+        Assert.Throws(Of SqlException)(Sub() Datenzugriff.LagerbuchungAufruf(9220, 300, 12, ok))
+        Assert.Null(Sql("SELECT menge FROM dbo.lagerstand WHERE artnr = 9220"))
+    End Sub
+
+End Class
