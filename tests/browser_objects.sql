@@ -1,0 +1,3 @@
+CREATE OR REPLACE VIEW dbo.lager_sicht AS SELECT artnr, menge FROM dbo.lagerstand
+CREATE OR REPLACE PROCEDURE dbo.buchen() LANGUAGE sql AS 'SELECT 1'
+CREATE OR REPLACE PROCEDURE dbo.sp_test() LANGUAGE sql AS 'SELECT 1'
