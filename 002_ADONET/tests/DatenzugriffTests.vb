@@ -18,26 +18,27 @@ Public Class DatenzugriffTests
         End Using
     End Function
 
+    Private Delegate Sub Buchung(artikel As Integer, lager As Short, stk As Integer, ByRef ok As Short)
+
+    ''' <summary>Books 12 twice: the first booking inserts the row, the next adds to it.</summary>
+    Private Shared Sub Buchen(buchung As Buchung, artnr As Integer)
+        Dim ok As Short
+        Sql($"DELETE FROM dbo.lagerstand WHERE artnr = {artnr}")
+        buchung(artnr, 2, 12, ok)
+        Assert.Equal(1S, ok)
+        buchung(artnr, 2, 12, ok)
+        Assert.Equal(1S, ok)
+        Assert.Equal(24, Sql($"SELECT menge FROM dbo.lagerstand WHERE artnr = {artnr}"))
+    End Sub
+
     <Fact>
     Public Sub Buchung_mit_SELECT()
-        Dim ok As Short
-        Sql("DELETE FROM dbo.lagerstand WHERE artnr = 9200")
-        Datenzugriff.LagerbuchungSelect(9200, 2, 12, ok)
-        Assert.Equal(1S, ok)
-        Datenzugriff.LagerbuchungSelect(9200, 2, 12, ok)
-        Assert.Equal(1S, ok)
-        Assert.Equal(24, Sql("SELECT menge FROM dbo.lagerstand WHERE artnr = 9200"))
+        Buchen(AddressOf Datenzugriff.LagerbuchungSelect, 9200)
     End Sub
 
     <Fact>
     Public Sub Buchung_mit_OUTPUT()
-        Dim ok As Short
-        Sql("DELETE FROM dbo.lagerstand WHERE artnr = 9210")
-        Datenzugriff.LagerbuchungAufruf(9210, 2, 12, ok)
-        Assert.Equal(1S, ok)
-        Datenzugriff.LagerbuchungAufruf(9210, 2, 12, ok)
-        Assert.Equal(1S, ok)
-        Assert.Equal(24, Sql("SELECT menge FROM dbo.lagerstand WHERE artnr = 9210"))
+        Buchen(AddressOf Datenzugriff.LagerbuchungAufruf, 9210)
     End Sub
 
     <Fact>

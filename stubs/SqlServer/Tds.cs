@@ -55,7 +55,7 @@ namespace SqlServerStandIn
                     Send(stream, answer.buffer.ToArray());
                 }
             }
-            catch (IOException) { }
+            catch (Exception e) { Console.WriteLine($"TDS: {e.Message}"); }
             finally
             {
                 session?.Dispose();
