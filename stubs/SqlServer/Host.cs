@@ -143,8 +143,9 @@ namespace SqlServerStandIn
         /// <summary>A function's value as a one-row result set without a column name.</summary>
         static void Single(Session s, object value)
         {
-            s.Out.Columns(new[] { new SqlMetaData("", Type(Clr(value)?.GetType())) });
-            s.Out.Row(new[] { Clr(value) });
+            value = Clr(value);
+            s.Out.Columns(new[] { new SqlMetaData("", Type(value?.GetType())) });
+            s.Out.Row(new[] { value });
             s.Out.End();
         }
 
@@ -229,8 +230,9 @@ namespace SqlServerStandIn
             {
                 var a = m.Groups[1].Value.Trim();
                 if (a.Length == 0) continue;
-                var output = Regex.IsMatch(a, @"\s+OUT(PUT)?$", RegexOptions.IgnoreCase);
-                if (output) a = Regex.Replace(a, @"\s+OUT(PUT)?$", "", RegexOptions.IgnoreCase);
+                var plain = Regex.Replace(a, @"\s+OUT(PUT)?$", "", RegexOptions.IgnoreCase);
+                var output = plain != a;
+                a = plain;
                 if (a.StartsWith("@")) list.Add(new Argument(null, a, output));
                 else if (a.EndsWith("'")) list.Add(new Argument(a.Substring(a.IndexOf('\'') + 1, a.Length - a.IndexOf('\'') - 2).Replace("''", "'"), null, output));
                 else if (a.Equals("NULL", StringComparison.OrdinalIgnoreCase)) list.Add(new Argument(null, null, output));
