@@ -15,4 +15,5 @@ $stand_in wawi.sql tests/browser_objects.sql
 $stand_in </dev/null &
 trap "kill $!" EXIT
 for i in $(seq 30); do (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null && break; sleep 1; done
-xvfb-run -a dotnet test Backend.slnx --no-build
+# -noreset: an Xvfb that resets when a test host leaves refuses the next one for a moment.
+xvfb-run -a -s "-screen 0 1280x1024x24 -noreset" dotnet test Backend.slnx --no-build
