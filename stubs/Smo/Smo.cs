@@ -76,7 +76,7 @@ namespace Microsoft.SqlServer.Management.Smo
             "JOIN information_schema.tables t USING (table_schema, table_name) WHERE t.table_type = 'BASE TABLE' " +
             "AND c.table_schema NOT IN ('pg_catalog', 'information_schema') ORDER BY 1, 2, c.ordinal_position")
             .GroupBy(r => ((string)r[0], (string)r[1]))
-            .Select(g => new Table { Name = g.Key.Item2, Schema = g.Key.Item1, Columns = g.Select(r => new Column { Name = (string)r[2], DataType = new DataType((string)r[3]) }).ToList() })
+            .Select(g => new Table { Name = g.Key.Item2, Columns = g.Select(r => new Column { Name = (string)r[2], DataType = new DataType((string)r[3]) }).ToList() })
             .ToList();
 
         public List<View> Views => Query("SELECT table_schema, table_name FROM information_schema.views ORDER BY 1, 2")
@@ -90,7 +90,6 @@ namespace Microsoft.SqlServer.Management.Smo
     public class Table
     {
         public string Name { get; internal set; }
-        public string Schema { get; internal set; }
         public List<Column> Columns { get; internal set; }
     }
 

@@ -8,10 +8,7 @@ using SqlServerStandIn;
 namespace Microsoft.SqlServer.Server
 {
     [AttributeUsage(AttributeTargets.Method)]
-    public sealed class SqlProcedureAttribute : Attribute
-    {
-        public string Name { get; set; }
-    }
+    public sealed class SqlProcedureAttribute : Attribute { }
 
     [AttributeUsage(AttributeTargets.Method)]
     public sealed class SqlTriggerAttribute : Attribute
