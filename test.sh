@@ -6,7 +6,12 @@ cd "$(dirname "$0")"
 if ! command -v mono >/dev/null || ! command -v xvfb-run >/dev/null; then
     apt-get update && apt-get install -y mono-devel xvfb xauth
 fi
-pg_ctlcluster 15 main status >/dev/null || pg_ctlcluster 15 main start
+# A server killed with the previous session can linger as a zombie that its lock files still name:
+# the cluster then counts as running, and a new server refuses to start. Clear them and start one.
+if ! pg_isready -q; then
+    rm -f /var/lib/postgresql/15/main/postmaster.pid /var/run/postgresql/.s.PGSQL.5432.lock
+    pg_ctlcluster 15 main start
+fi
 su postgres -c "psql -qc \"ALTER USER postgres PASSWORD 'postgres'\""
 su postgres -c "dropdb --if-exists --force wawi && createdb wawi"
 dotnet build Backend.slnx
