@@ -14,15 +14,12 @@ namespace System.Data.SqlClient
         internal SqlException(string message, Exception inner) : base(message, inner) { }
     }
 
-    public sealed class SqlConnection : IDisposable
+    public sealed class SqlConnection
     {
         internal NpgsqlConnection Pg;
-        public SqlConnection(string connectionString) => ConnectionString = connectionString;
-        public string ConnectionString { get; set; }
+        public SqlConnection(string connectionString) { }
         public void Open() => Pg = Session.Current?.Pg
             ?? throw new InvalidOperationException("The context connection is only available in code that SQL Server runs.");
-        public void Close() => Pg = null;
-        public void Dispose() => Close();
     }
 
     public sealed class SqlParameterCollection
@@ -56,7 +53,7 @@ namespace System.Data.SqlClient
         public void Dispose() { }
     }
 
-    public sealed class SqlDataReader : IDisposable
+    public sealed class SqlDataReader
     {
         private readonly NpgsqlDataReader reader;
         internal SqlDataReader(NpgsqlDataReader reader) => this.reader = reader;
@@ -64,6 +61,5 @@ namespace System.Data.SqlClient
         public object this[int i] => reader[i];
         public object this[string name] => reader[name];
         public void Close() => reader.Close();
-        public void Dispose() => reader.Dispose();
     }
 }

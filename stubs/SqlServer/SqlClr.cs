@@ -20,16 +20,14 @@ namespace Microsoft.SqlServer.Server
 
     public sealed class SqlMetaData
     {
-        public SqlMetaData(string name, SqlDbType dbType) : this(name, dbType, -1) { }
-        public SqlMetaData(string name, SqlDbType dbType, long maxLength)
+        public SqlMetaData(string name, SqlDbType dbType)
         {
             Name = name;
             SqlDbType = dbType;
-            MaxLength = maxLength;
         }
+        public SqlMetaData(string name, SqlDbType dbType, long maxLength) : this(name, dbType) { }
         public string Name { get; }
         public SqlDbType SqlDbType { get; }
-        public long MaxLength { get; }
     }
 
     public class SqlDataRecord
