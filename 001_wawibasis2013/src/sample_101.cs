@@ -36,7 +36,7 @@ public class UserDefinedFunctions
         HilfsString = Convert.ToString (sql_wert);
 
         // Bei Minus am Ende, setze Minus vorne
-        if ((HilfsString.Substring(HilfsString.Length - 2, 1) == "-"))
+        if (HilfsString.Length >= 2 && HilfsString.Substring(HilfsString.Length - 2, 1) == "-")
         {
             // All minus signs are removed and a single one is put in front, so the value is read
             // as negative.
@@ -47,12 +47,12 @@ public class UserDefinedFunctions
         HilfsString = HilfsString.Replace(".", "");
 
         // In die Hilfsvariabe übertragen
-        d = Convert.ToDecimal(HilfsString);
+        d = decimal.Parse(HilfsString, System.Globalization.NumberStyles.Currency);
 
         // Übertragen
         retValue = d;
 
-        // Conversion failures from Convert.ToDecimal propagate to the caller as an error.
+        // Conversion failures from decimal.Parse propagate to the caller as an error.
         return retValue;
 
     }
@@ -145,6 +145,7 @@ public class StoredProcedures
         // Marks the end of the command's use; the count in anzahl is 1 for an update or insert, 0
         // is never left, and -1 means the insert failed.
         cmd.Dispose();
+        cnn.Close();
     }
 
     /// <summary>
@@ -212,6 +213,7 @@ public class StoredProcedures
         // The message is sent after the command is released; the client sees -1 when the insert
         // failed.
         cmd.Dispose();
+        cnn.Close();
 
         // Ausgabe der Proc
         SqlContext.Pipe.Send(Convert.ToString(anzahl));
@@ -275,6 +277,7 @@ public class StoredProcedures
         }
 
         cmd.Dispose();
+        cnn.Close();
 
         // -1 signals a failed insert because the catch block swallows the exception.
         return anzahl;
@@ -349,6 +352,7 @@ public class StoredProcedures
         }
 
         cmd.Dispose();
+        cnn.Close();
 
         record.SetValue(0, anzahl);
         // Start, row and end must be sent in this order to produce one complete result set.

@@ -25,8 +25,9 @@ Public Class WawiBasisTests
     <Fact>
     Public Sub Neg_zahl_liest_das_Minus_an_seiner_Stelle()
         CultureInfo.CurrentCulture = New CultureInfo("de-DE")
-        Dim text = Run("SELECT dbo.fn_neg_zahl('1.234,50 -')", "SELECT dbo.fn_neg_zahl('7-')")
-        Assert.Matches("-1234,5000\s+.*\s+-7,0000", text)
+        Dim text = Run("SELECT dbo.fn_neg_zahl('1.234,50 -')", "SELECT dbo.fn_neg_zahl('7-')",
+                       "SELECT dbo.fn_neg_zahl('€-1,20')", "SELECT dbo.fn_neg_zahl('5')")
+        Assert.Matches("-1234,5000\s+.*\s+-7,0000\s+.*\s+-1,2000\s+.*\s+5,0000", text)
     End Sub
 
     <Fact>

@@ -4,8 +4,8 @@ Public Class ADONET
 
     Private Sub btn_proz_select_Click(sender As Object, e As EventArgs) Handles btn_proz_select.Click
 
-        ' Only empty fields are rejected, checked in field order, so focus lands on the first
-        ' empty box.
+        ' Empty fields are rejected in field order, so focus lands on the first empty box. Text that
+        ' does not convert to a number is reported as an input error too.
         Dim artikel As Integer
         Dim lager As Short
         Dim stk As Integer
@@ -23,11 +23,16 @@ Public Class ADONET
             txt_stk.Focus()
         Else
             'Aufruf der SP mittels SELECT in Funktion schreiben
-            artikel = txt_artikel.Text
-            ' The text converts implicitly. Non-numeric text throws, and a warehouse number
-            ' outside -32768..32767 overflows the Short.
-            lager = txt_lager.Text
-            stk = txt_stk.Text
+            Try
+                artikel = txt_artikel.Text
+                ' The text converts implicitly. Non-numeric text throws, and a warehouse number
+                ' outside -32768..32767 overflows the Short; both are shown as an input error.
+                lager = txt_lager.Text
+                stk = txt_stk.Text
+            Catch ex As Exception
+                MessageBox.Show("Geben Sie gültige Zahlen ein!", "Eingabefehler", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                Exit Sub
+            End Try
 
             Datenzugriff.LagerbuchungSelect(artikel, lager, stk, ok)
 
@@ -62,9 +67,14 @@ Public Class ADONET
             txt_stk.Focus()
         Else
             'Aufruf der SP mit OUTPUT in Funktion schreiben
-            artikel = txt_artikel.Text
-            lager = txt_lager.Text
-            stk = txt_stk.Text
+            Try
+                artikel = txt_artikel.Text
+                lager = txt_lager.Text
+                stk = txt_stk.Text
+            Catch ex As Exception
+                MessageBox.Show("Geben Sie gültige Zahlen ein!", "Eingabefehler", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+                Exit Sub
+            End Try
 
             Datenzugriff.LagerbuchungAufruf(artikel, lager, stk, ok)
 
@@ -108,15 +118,18 @@ Public Class Datenzugriff
         cmd.Parameters.AddWithValue("@lager", lager)
         cmd.Parameters.AddWithValue("@stk", stk)
 
-        reader = cmd.ExecuteReader
-        reader.Read()
-        ' The value is read without testing the Read result, so the procedure must return at least
-        ' one row; its first column carries the result code.
-        ok = reader(0)
-        reader.Close()
+        Try
+            reader = cmd.ExecuteReader
+            reader.Read()
+            ' The value is read without testing the Read result, so the procedure must return at least
+            ' one row; its first column carries the result code.
+            ok = reader(0)
+            reader.Close()
 
-        cmd.Dispose()
-        con.Close()
+            cmd.Dispose()
+        Finally
+            con.Close()
+        End Try
     End Sub
 
     Public Shared Sub LagerbuchungAufruf(ByVal artikel As Integer, ByVal lager As Short, ByVal stk As Integer, ByRef ok As Short)
@@ -142,13 +155,16 @@ Public Class Datenzugriff
         ' as int and is not sent as input.
         cmd.Parameters("@ok").Direction = ParameterDirection.Output
 
-        cmd.ExecuteNonQuery()
-        ' The output value is available only after ExecuteNonQuery and is narrowed to Short on
-        ' assignment.
-        ok = cmd.Parameters("@ok").Value
+        Try
+            cmd.ExecuteNonQuery()
+            ' The output value is available only after ExecuteNonQuery and is narrowed to Short on
+            ' assignment.
+            ok = cmd.Parameters("@ok").Value
 
-        cmd.Dispose()
-        con.Close()
+            cmd.Dispose()
+        Finally
+            con.Close()
+        End Try
     End Sub
 
 End Class

@@ -49,4 +49,26 @@ Public Class DatenzugriffTests
         Assert.Null(Sql("SELECT menge FROM dbo.lagerstand WHERE artnr = 9220"))
     End Sub
 
+    <Fact>
+    Public Sub Falsche_Zahl_ist_ein_Eingabefehler()
+        Dim titel As New List(Of String)
+        Using form As New Global.ADONET.ADONET, meldungen As New Timer With {.Interval = 100}
+            ' Closes each message box the form shows and keeps its title.
+            AddHandler meldungen.Tick, Sub()
+                                           For Each meldung In Application.OpenForms.Cast(Of Form).Where(Function(f) f IsNot form).ToList
+                                               titel.Add(meldung.Text)
+                                               meldung.Close()
+                                           Next
+                                       End Sub
+            form.Show()
+            meldungen.Start()
+            form.Controls("txt_artikel").Text = "7"
+            form.Controls("txt_lager").Text = "70000"
+            form.Controls("txt_stk").Text = "zwölf"
+            CType(form.Controls("btn_proz_select"), Button).PerformClick()
+            CType(form.Controls("btn_proz_output"), Button).PerformClick()
+        End Using
+        Assert.Equal({"Eingabefehler", "Eingabefehler"}, titel)
+    End Sub
+
 End Class

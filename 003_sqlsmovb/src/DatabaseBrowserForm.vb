@@ -49,14 +49,13 @@ Public Class DatabaseBrowserForm
 			nodekey = tab.Name
 			nodetext = tab.Name
 
-			datenspeicher.Nodes.Add(nodekey, nodetext)
+			Dim tabellenknoten As TreeNode = datenspeicher.Nodes.Add(nodekey, nodetext)
 
 			For Each spalte In tab.Columns
 				Dim spaltenname = spalte.Name
-				' Nodes(nodekey) returns the first child with that key, and tables are not
-				' filtered by schema. Two tables with the same name in different schemas share one
-				' key, so both column lists go under the first node.
-				datenspeicher.Nodes(nodekey).Nodes.Add(spaltenname, spaltenname & " (" & spalte.DataType.ToString & ")")
+				' The columns go under the node just added for this table, so two tables with the
+				' same name in different schemas each keep their own columns.
+				tabellenknoten.Nodes.Add(spaltenname, spaltenname & " (" & spalte.DataType.ToString & ")")
 
 			Next
 		Next

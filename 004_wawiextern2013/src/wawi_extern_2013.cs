@@ -70,10 +70,12 @@ public class Triggers
             else
             {
                 Transaction.Current.Rollback();//macht die Einfügeoperation zurück, wenn die Datei nicht existiert
+                break;
             }
         }
         reader.Close();
         cmd.Dispose();
+        zugriffswert.Close();
     }
 
     private static bool LiegtInnerhalb(string basis, string pfad)

@@ -41,10 +41,13 @@ Public Class WawiExternTests
 
     <Fact>
     Public Sub Fehlende_Datei_rollt_den_Insert_zurueck()
-        Dim text = Run("INSERT INTO dbo.uploads (datei, kunde) VALUES ('fehlt.dwg', 4711)",
-                       "SELECT count(*) FROM dbo.uploads WHERE datei = 'fehlt.dwg'")
+        File.WriteAllText("e:\inetpub\wwwroot\uploads\skizze.dwg", "Skizze")
+        Dim text = Run("INSERT INTO dbo.uploads (datei, kunde) VALUES ('fehlt.dwg', 4711), ('skizze.dwg', 4711)",
+                       "SELECT count(*) FROM dbo.uploads WHERE datei IN ('fehlt.dwg', 'skizze.dwg')")
         Assert.Contains("Die Transaktion endete im Trigger", text)
         Assert.Matches("count\s+0\s", text)
+        ' The rolled-back row's file stays where it was.
+        Assert.True(File.Exists("e:\inetpub\wwwroot\uploads\skizze.dwg"))
     End Sub
 
 End Class

@@ -69,13 +69,12 @@ namespace sql_smo_cs
             foreach (Table dbtable in db.Tables)
             {
                 table_name = dbtable.Name;
-                tn_sp_tables.Nodes.Add(table_name, table_name);
+                TreeNode tn_table = tn_sp_tables.Nodes.Add(table_name, table_name);
                 foreach (Column dbcol in dbtable.Columns)
                 {
                     column_name = dbcol.Name;
-                    // The column node is found through its table node's key, which is the table
-                    // name given on the line before.
-                    tn_sp_tables.Nodes[table_name].Nodes.Add(column_name, column_name
+                    // The column node goes under the table node added on the line before.
+                    tn_table.Nodes.Add(column_name, column_name
                         + " (" + Convert.ToString(dbcol.DataType) + ")");
                 }
             }

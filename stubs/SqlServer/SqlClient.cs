@@ -20,6 +20,7 @@ namespace System.Data.SqlClient
         public SqlConnection(string connectionString) { }
         public void Open() => Pg = Session.Current?.Pg
             ?? throw new InvalidOperationException("The context connection is only available in code that SQL Server runs.");
+        public void Close() => Pg = null;
     }
 
     public sealed class SqlParameterCollection

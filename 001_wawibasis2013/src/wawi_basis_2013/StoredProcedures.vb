@@ -55,6 +55,7 @@ Public Class StoredProcedures
 
 		' auch bei Fehler !
 		cmd.Dispose()
+		cn.Close()
 
 	End Sub
 
@@ -98,6 +99,7 @@ Public Class StoredProcedures
 
 		' auch bei Fehler !
 		cmd.Dispose()
+		cn.Close()
 
 		' Ausgabe: Geänderte_Zeilen
 		Microsoft.SqlServer.Server.SqlContext.Pipe.Send(anzahl.ToString)
@@ -143,6 +145,7 @@ Public Class StoredProcedures
 
 		' auch bei Fehler !
 		cmd.Dispose()
+		cn.Close()
 
 		' Ausgabe: ohne im Aufruf zu definieren
 		' EXEC @return_value = [dbo].[sp_lagerbuchung_clr_return]
@@ -200,6 +203,7 @@ Public Class StoredProcedures
 
 		' auch bei Fehler !
 		cmd.Dispose()
+		cn.Close()
 
 		' Ausgabe: Ergebnis als Datensatz
 		record.SetValue(0, anzahl)

@@ -27,11 +27,11 @@ Public Shared Function fn_neg_zahl(ByVal sql_wert As SqlString) As SqlMoney
 		Dim ergebnis As SqlMoney
 		Dim wert As String
 
-		' Needs at least two characters, because the check below reads the second one.
+		' A value shorter than two characters has no second one to check.
 		wert = sql_wert.ToString
 
 		' testen, ob an zweiter Stelle ein "-" steht
-		If wert.Substring(1, 1) = "-" Then wert = "-" & wert.Replace("-", "")
+		If wert.Length > 1 AndAlso wert.Substring(1, 1) = "-" Then wert = "-" & wert.Replace("-", "")
 
 		' Punkte rausnehmen:
 		wert = wert.Replace(".", "")
@@ -39,7 +39,7 @@ Public Shared Function fn_neg_zahl(ByVal sql_wert As SqlString) As SqlMoney
 		' Every "-" was removed and one put in front, and dots were taken out as thousands
 		' separators, so "1.234,50 -" becomes "-1234,50". Whether the comma counts as a decimal
 		' mark depends on the current culture.
-		zahl = Convert.ToDecimal(wert)
+		zahl = Decimal.Parse(wert, Globalization.NumberStyles.Currency)
 
 		ergebnis = zahl
 

@@ -32,7 +32,7 @@ Public Class Triggers
             datei = sqlPoint("Datei")
             projektnummer = sqlPoint("Kunde")
             source = sourceDir & datei
-            If File.Exists(source) Then
+            If Path.GetFileName(datei) = datei AndAlso File.Exists(source) Then
                 subdir = projektordner & projektnummer & "\" & heute
                 If Not Directory.Exists(subdir) Then
                     Directory.CreateDirectory(subdir)
@@ -45,6 +45,7 @@ Public Class Triggers
                     Transaction.Current.Rollback()
                 Catch ex As SqlClient.SqlException
                 End Try
+                Exit While
             End If
 
         End While
@@ -52,6 +53,7 @@ Public Class Triggers
 
         sqlPoint.Close()
         command.Dispose()
+        conn.Close()
     End Sub
 End Class
 End Namespace
