@@ -34,7 +34,11 @@ Public Class ADONET
                 Exit Sub
             End Try
 
-            Datenzugriff.LagerbuchungSelect(artikel, lager, stk, ok)
+            Try
+                Datenzugriff.LagerbuchungSelect(artikel, lager, stk, ok)
+            Catch ex As SqlException
+                ' The server refused the booking, e.g. a Lager-Nr. above 255; ok stays 0.
+            End Try
 
             ' Code 1 is reported as a booking by update and 2 as a booking by insert. Every other
             ' code counts as a failure.
@@ -76,7 +80,11 @@ Public Class ADONET
                 Exit Sub
             End Try
 
-            Datenzugriff.LagerbuchungAufruf(artikel, lager, stk, ok)
+            Try
+                Datenzugriff.LagerbuchungAufruf(artikel, lager, stk, ok)
+            Catch ex As SqlException
+                ' The server refused the booking; ok stays 0.
+            End Try
 
             ' Any positive code counts as success, so this path does not tell an update from an
             ' insert.

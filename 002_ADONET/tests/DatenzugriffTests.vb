@@ -50,7 +50,7 @@ Public Class DatenzugriffTests
     End Sub
 
     <Fact>
-    Public Sub Falsche_Zahl_ist_ein_Eingabefehler()
+    Public Sub Falsche_Lager_Nr_wird_gemeldet()
         Dim titel As New List(Of String)
         Using form As New Global.ADONET.ADONET, meldungen As New Timer With {.Interval = 100}
             ' Closes each message box the form shows and keeps its title.
@@ -62,13 +62,16 @@ Public Class DatenzugriffTests
                                        End Sub
             form.Show()
             meldungen.Start()
-            form.Controls("txt_artikel").Text = "7"
-            form.Controls("txt_lager").Text = "70000"
-            form.Controls("txt_stk").Text = "zwölf"
-            CType(form.Controls("btn_proz_select"), Button).PerformClick()
-            CType(form.Controls("btn_proz_output"), Button).PerformClick()
+            form.Controls("txt_artikel").Text = "9230"
+            form.Controls("txt_stk").Text = "12"
+            ' 70000 is no Short; 300 is, but the procedure's tinyint refuses it.
+            For Each lager In {"70000", "300"}
+                form.Controls("txt_lager").Text = lager
+                CType(form.Controls("btn_proz_select"), Button).PerformClick()
+                CType(form.Controls("btn_proz_output"), Button).PerformClick()
+            Next
         End Using
-        Assert.Equal({"Eingabefehler", "Eingabefehler"}, titel)
+        Assert.Equal({"Eingabefehler", "Eingabefehler", "Fehler", "Fehler"}, titel)
     End Sub
 
 End Class
