@@ -22,8 +22,8 @@ Public Class DatabaseBrowserForm
 		lib_db.Items.Clear()
 
 		' Alle Datenbanken einlesen
-		For Each shareddatabase As Database In server.Databases
-			dbname = shareddatabase.Name
+		For Each datenbank As Database In server.Databases
+			dbname = datenbank.Name
 			lib_db.Items.Add(dbname)
 		Next
 	End Sub
@@ -31,7 +31,7 @@ Public Class DatabaseBrowserForm
 	Private Sub tabellen_einlesen(srvconn As ServerConnection, dbname As String)
 		Dim server As New Server(srvconn)
 		Dim db = server.Databases(dbname)
-		Dim datenspeicher As TreeNode
+		Dim hauptknoten As TreeNode
 		Dim nodekey As String         ' schlüssel eines Nodes
 		Dim nodetext As String        ' anzeigetext
 		Dim spalte As Column
@@ -41,7 +41,7 @@ Public Class DatabaseBrowserForm
 
 		'Knoten vorbereite
 		ObjectTree.Nodes.Clear()
-		datenspeicher = New TreeNode("Tabellen")
+		hauptknoten = New TreeNode("Tabellen")
 
 
 		' Tabellen einlesen
@@ -49,7 +49,7 @@ Public Class DatabaseBrowserForm
 			nodekey = tab.Name
 			nodetext = tab.Name
 
-			Dim tabellenknoten As TreeNode = datenspeicher.Nodes.Add(nodekey, nodetext)
+			Dim tabellenknoten As TreeNode = hauptknoten.Nodes.Add(nodekey, nodetext)
 
 			For Each spalte In tab.Columns
 				Dim spaltenname = spalte.Name
@@ -61,33 +61,33 @@ Public Class DatabaseBrowserForm
 		Next
 
 		' ----------------------------------------------------------
-		ObjectTree.Nodes.Add(datenspeicher)
-		' Each group is added to ObjectTree before datenspeicher points to the next group's node.
-		datenspeicher = New TreeNode("Sichten")
+		ObjectTree.Nodes.Add(hauptknoten)
+		' Each group is added to ObjectTree before hauptknoten points to the next group's node.
+		hauptknoten = New TreeNode("Sichten")
 
 		' Sichten einlesen
 		For Each sicht As View In db.Views
 			'  zwei Datenbank View von System ausgefiltert
 			If sicht.Schema <> "INFORMATION_SCHEMA" And sicht.Schema <> "sys" Then
 				curview = sicht.Name
-				datenspeicher.Nodes.Add(curview, curview)
+				hauptknoten.Nodes.Add(curview, curview)
 			End If
 		Next
 
-		ObjectTree.Nodes.Add(datenspeicher)
+		ObjectTree.Nodes.Add(hauptknoten)
 
-		datenspeicher = New TreeNode("Gespeicherte Prozeduren")
+		hauptknoten = New TreeNode("Gespeicherte Prozeduren")
 
 		' Gespeicherte Prozeduren einlesen
 		For Each proc As StoredProcedure In db.StoredProcedures
 			curproc = proc.Name
 			' Only the sys schema is skipped here; views also skip INFORMATION_SCHEMA.
 			If proc.Schema <> "sys" Then
-				datenspeicher.Nodes.Add(curproc, curproc)
+				hauptknoten.Nodes.Add(curproc, curproc)
 			End If
 		Next
 
-		ObjectTree.Nodes.Add(datenspeicher)
+		ObjectTree.Nodes.Add(hauptknoten)
 	End Sub
 
 	Private Sub lib_db_SelectedIndexChanged(sender As Object, e As EventArgs) Handles lib_db.SelectedIndexChanged
