@@ -35,7 +35,6 @@ namespace sql_smo_cs
             // A new Server object is built per call from the same shared connection settings.
             Server srv = new Server(srvconn);
             String db_name = null;
-            int db_id = 0;
             //keine Datenbanken in der Liste vorhanden
             lib_db.Items.Clear();
 
@@ -44,7 +43,6 @@ namespace sql_smo_cs
             foreach (Database db in srv.Databases)
             {
                 db_name = db.Name;
-                db_id = db.ID;
                 lib_db.Items.Add(db_name);
             }
         }
@@ -61,15 +59,15 @@ namespace sql_smo_cs
             Server srv = new Server(srvconn);
             Database db = srv.Databases[dbname];
             string table_name = null, view_name = null, column_name = null, sp_name = null;
-            TreeNode tn_sp_tables = null;
+            TreeNode tn_hauptknoten = null;
             // Cleared first so that picking another database replaces the tree instead of adding
             // to it.
             tv_objekte.Nodes.Clear();
-            tn_sp_tables = new TreeNode("Tabellen");
+            tn_hauptknoten = new TreeNode("Tabellen");
             foreach (Table dbtable in db.Tables)
             {
                 table_name = dbtable.Name;
-                TreeNode tn_table = tn_sp_tables.Nodes.Add(table_name, table_name);
+                TreeNode tn_table = tn_hauptknoten.Nodes.Add(table_name, table_name);
                 foreach (Column dbcol in dbtable.Columns)
                 {
                     column_name = dbcol.Name;
@@ -79,10 +77,10 @@ namespace sql_smo_cs
                 }
             }
             //Hauptknoten Tabellen einfügen
-            tv_objekte.Nodes.Add(tn_sp_tables);
+            tv_objekte.Nodes.Add(tn_hauptknoten);
             // The variable is reused for each top-level node, so each node must be added to the
             // tree before it is reassigned.
-            tn_sp_tables = new TreeNode("Sichten");
+            tn_hauptknoten = new TreeNode("Sichten");
             //Views einlesen
             foreach (Microsoft.SqlServer.Management.Smo.View dbview in db.Views)
             {
@@ -90,13 +88,13 @@ namespace sql_smo_cs
                 if (dbview.Schema != "INFORMATION_SCHEMA" & dbview.Schema != "sys")
                 {
                     view_name = dbview.Name;
-                    tn_sp_tables.Nodes.Add(view_name, view_name);
+                    tn_hauptknoten.Nodes.Add(view_name, view_name);
                 }
             }
             //Hauptknoten Views einfügen
-            tv_objekte.Nodes.Add(tn_sp_tables);
+            tv_objekte.Nodes.Add(tn_hauptknoten);
             //Stored Procedures einlesen
-            tn_sp_tables = new TreeNode("Gespeicherte Prozeduren");
+            tn_hauptknoten = new TreeNode("Gespeicherte Prozeduren");
 
             foreach (StoredProcedure dbsp in db.StoredProcedures)
             {
@@ -106,11 +104,11 @@ namespace sql_smo_cs
                 // Substring from running on them.
                 if (dbsp.Schema != "sys" & (sp_name.Length < 3 || sp_name.Substring(2, 1) != "_"))
                 {
-                    tn_sp_tables.Nodes.Add(sp_name, sp_name);
+                    tn_hauptknoten.Nodes.Add(sp_name, sp_name);
                 }
             }
             //Hauptknoten gespeicherte Prozeduren einfügen
-            tv_objekte.Nodes.Add(tn_sp_tables);
+            tv_objekte.Nodes.Add(tn_hauptknoten);
         }
 
         /// <summary>

@@ -28,8 +28,8 @@ namespace Microsoft.SqlServer.Management.Smo
         public Server(ServerConnection connection) { }
 
         public DatabaseCollection Databases => new DatabaseCollection(
-            Query(Pg, "SELECT datname, oid::int FROM pg_database WHERE NOT datistemplate ORDER BY datname")
-                .Select(r => new Database((string)r[0], (int)r[1])));
+            Query(Pg, "SELECT datname FROM pg_database WHERE NOT datistemplate ORDER BY datname")
+                .Select(r => new Database((string)r[0])));
 
         internal static List<object[]> Query(string connection, string sql)
         {
@@ -57,13 +57,8 @@ namespace Microsoft.SqlServer.Management.Smo
 
     public class Database
     {
-        internal Database(string name, int id)
-        {
-            Name = name;
-            ID = id;
-        }
+        internal Database(string name) { Name = name; }
         public string Name { get; }
-        public int ID { get; }
 
         List<object[]> Query(string sql) =>
             Server.Query(new NpgsqlConnectionStringBuilder(Server.Pg) { Database = Name }.ConnectionString, sql);
