@@ -35,19 +35,19 @@ public class Triggers
         string kunde = null;
         string quellpfad = null;
         string zielpfad = null;
-        string zugriff = null;
+        string quelldatei = null;
         string neuPfad = null;
         SqlCommand cmd = null;
-        SqlConnection zugriffswert = new SqlConnection(@"context connection=true");
+        SqlConnection verbindung = new SqlConnection(@"context connection=true");
         SqlDataReader reader = null;
         string abfrage = null;
         quellpfad = @"c:\inetpub\wwwroot\uploads\";
         zielpfad = @"d:\projekte\dateien\";
 
-        zugriffswert.Open();
+        verbindung.Open();
         abfrage = @"SELECT datei, kunde FROM inserted;";
 
-        cmd = new SqlCommand(abfrage, zugriffswert);
+        cmd = new SqlCommand(abfrage, verbindung);
         reader = cmd.ExecuteReader();
         datei = "leer";
 
@@ -55,17 +55,17 @@ public class Triggers
         {
             datei = reader.GetString(0);
             kunde = Convert.ToString(reader.GetInt32(1));
-            zugriff = quellpfad + datei;
+            quelldatei = quellpfad + datei;
             neuPfad = zielpfad + kunde + @"\" + DateTime.Today.ToString("yyyy-MM-dd"); //erzeugt den Zielpfad in Abhängigkeit von der Kundennummer und setzt darunter einen Ordner im Format YYYY-MM-DD (JAHR-MONAT-TAG)
-            if (LiegtInnerhalb(quellpfad, zugriff) && LiegtInnerhalb(neuPfad + @"\", neuPfad + @"\" + datei) && File.Exists(zugriff)) //prüft die Existenz der Datei im Dateispeicher auf dem Webserver
+            if (LiegtInnerhalb(quellpfad, quelldatei) && LiegtInnerhalb(neuPfad + @"\", neuPfad + @"\" + datei) && File.Exists(quelldatei)) //prüft die Existenz der Datei im Dateispeicher auf dem Webserver
             {
                 if (!Directory.Exists(neuPfad)) //prüft die Existenz eines Verzeichnisses
                 {
                     Directory.CreateDirectory(neuPfad); //erstellt den Ordner, falls noch nicht vorhanden
                 }
                 neuPfad = neuPfad + @"\" + datei;
-                File.Copy(zugriff, neuPfad, true); //kopiert die gewünschte Datei in den neuen Zielordner
-                File.Delete(zugriff); //löscht die kopierte Datei im Ursprungsordner
+                File.Copy(quelldatei, neuPfad, true); //kopiert die gewünschte Datei in den neuen Zielordner
+                File.Delete(quelldatei); //löscht die kopierte Datei im Ursprungsordner
             }
             else
             {
@@ -75,7 +75,7 @@ public class Triggers
         }
         reader.Close();
         cmd.Dispose();
-        zugriffswert.Close();
+        verbindung.Close();
     }
 
     private static bool LiegtInnerhalb(string basis, string pfad)

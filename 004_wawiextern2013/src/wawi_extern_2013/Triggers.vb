@@ -10,7 +10,7 @@ Public Class Triggers
         Dim command As SqlCommand
         Dim datei As String
         Dim conn As SqlConnection
-        Dim sqlPoint As SqlDataReader
+        Dim reader As SqlDataReader
         Dim sql As String
         Dim sourceDir As String = "e:\inetpub\wwwroot\uploads\",
             source As String,
@@ -25,12 +25,12 @@ Public Class Triggers
 
         conn.Open()                                                  ' Open the connection.
         command = New SqlCommand(sql, conn)                          ' Create a SqlCommand object
-        sqlPoint = command.ExecuteReader()
+        reader = command.ExecuteReader()
 
 
-        While sqlPoint.Read()                 ' Loop through the rows.
-            datei = sqlPoint("Datei")
-            projektnummer = sqlPoint("Kunde")
+        While reader.Read()                   ' Loop through the rows.
+            datei = reader("Datei")
+            projektnummer = reader("Kunde")
             source = sourceDir & datei
             If Path.GetFileName(datei) = datei AndAlso File.Exists(source) Then
                 subdir = projektordner & projektnummer & "\" & heute
@@ -51,7 +51,7 @@ Public Class Triggers
         End While
 
 
-        sqlPoint.Close()
+        reader.Close()
         command.Dispose()
         conn.Close()
     End Sub
