@@ -15,8 +15,7 @@ Public Class UserDefinedFunctions
 		' are rejected.
 		Dim regex As Regex = New Regex("^[a-zA-Z0-9._%+-]+@[a-zA-Z0-9.-]+\.[a-zA-Z]{2,4}$")
 		Dim ok As Boolean = regex.IsMatch(mail)
-		Dim sql_ok As SqlBoolean = New SqlBoolean(ok)
-		Return sql_ok
+		Return New SqlBoolean(ok)
 	End Function
 
 	' negative zahl AUCH im Format "¤ 1,20 -" bzw. "¤-1,20" erzeugen
@@ -24,7 +23,6 @@ Public Class UserDefinedFunctions
 Public Shared Function fn_neg_zahl(ByVal sql_wert As SqlString) As SqlMoney
 
 		Dim zahl As Decimal
-		Dim ergebnis As SqlMoney
 		Dim wert As String
 
 		' A value shorter than two characters has no second one to check.
@@ -41,19 +39,14 @@ Public Shared Function fn_neg_zahl(ByVal sql_wert As SqlString) As SqlMoney
 		' mark depends on the current culture.
 		zahl = Decimal.Parse(wert, Globalization.NumberStyles.Currency)
 
-		ergebnis = zahl
-
-		Return ergebnis
+		Return zahl
 
 	End Function
 
 	< SqlFunction() > _
 	Public Shared Function hallo() As SqlString
 
-		Dim zeic As SqlString
-
-		zeic = New SqlString("Hallo, ich komme aus der CLR!")
-		Return zeic
+		Return New SqlString("Hallo, ich komme aus der CLR!")
 
 	End Function
 
