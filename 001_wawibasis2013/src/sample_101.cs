@@ -301,10 +301,10 @@ public class StoredProcedures
 
         // Column metadata must be defined before the record, and SetValue index 0 refers to this
         // single column.
-        SqlMetaData oKollation = new SqlMetaData("Ergebnis", SqlDbType.Int);
+        SqlMetaData spalte = new SqlMetaData("Ergebnis", SqlDbType.Int);
         // This is the data record that will get sent back to the client
         
-        SqlDataRecord record = new SqlDataRecord(new SqlMetaData[] { oKollation });
+        SqlDataRecord record = new SqlDataRecord(new SqlMetaData[] { spalte });
 
         // Connection Aufbauen
         cnn.Open();

@@ -40,11 +40,10 @@ Public Structure fn_liste
 		If ergebnis.ToString.Length = 0 Then
 			Return SqlString.Null
 		End If
-		Dim log As String = ergebnis.ToString
+		Dim liste As String = ergebnis.ToString
 		' Drops the single leading ";", turning ";a;b" into "a;b".
-		log = log.Substring(1)
-		Dim logSqlStr As SqlString = New SqlString(log)
-		Return logSqlStr
+		liste = liste.Substring(1)
+		Return New SqlString(liste)
 	End Function
 
 	Public Sub Read(ByVal r As System.IO.BinaryReader) Implements Global.Microsoft.SqlServer.Server.IBinarySerialize.Read
